@@ -1552,7 +1552,7 @@ Public Class ECRInterface
 			While sData.Length > iLineWidth
 				' The data is too long
 
-				If InStr(sData, vbNewLine) > iLineWidth Then
+				If InStr(sData, vbNewLine) = 0 OrElse InStr(sData, vbNewLine) > iLineWidth Then
 					' There is no control char in next row
 					sb.Append(Left(sData, iLineWidth) & vbNewLine)   ' add characters
 					' Mid is 1-based, so the next part starts at character width + 1. A
@@ -1696,7 +1696,7 @@ Public Class ECRInterface
 				Case 1
 					'BeginTransaction
 					If Not Setting.InstallationDone Then
-						If Not GetConfirm(GetTextByEnum(eMessages.InstallWelcome)) Then
+						If Not FirstUseInstallation() Then
 							Return MTMSResponse.Status_NotAvailable
 						End If
 

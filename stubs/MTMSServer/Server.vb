@@ -72,7 +72,7 @@ Public Class Server
         For Each oApp As IApplication In arrApps
             oApp.ServerStart()
         Next
-        oScheduler = New Timer(Sub() RunScheduler(), Nothing, iSchedulerInterval * 1000, iSchedulerInterval * 1000)
+        oScheduler = New Timer(Sub() RunScheduler(Now), Nothing, iSchedulerInterval * 1000, iSchedulerInterval * 1000)
     End Sub
 
     Public Sub [Stop]()
@@ -83,16 +83,16 @@ Public Class Server
     End Sub
 
     ''' <summary>
-    ''' Asks each scheduler client for its jobs, then runs the jobs whose time has come.
+    ''' Asks each scheduler client for its jobs, then runs the jobs whose time has come by dNow.
     ''' </summary>
-    Public Sub RunScheduler()
+    Public Sub RunScheduler(ByVal dNow As DateTime)
         For Each oApp As IApplication In arrApps
-            If TypeOf oApp Is ISchedulerClient Then CType(oApp, ISchedulerClient).RequestJobs(Now.AddSeconds(iSchedulerInterval))
+            If TypeOf oApp Is ISchedulerClient Then CType(oApp, ISchedulerClient).RequestJobs(dNow.AddSeconds(iSchedulerInterval))
         Next
         Dim arrDue As List(Of KeyValuePair(Of ISchedulerClient, ISchedulerJob))
         SyncLock arrJobs
-            arrDue = arrJobs.FindAll(Function(o) o.Value.JobTime <= Now)
-            arrJobs.RemoveAll(Function(o) o.Value.JobTime <= Now AndAlso arrDue.Contains(o))
+            arrDue = arrJobs.FindAll(Function(o) o.Value.JobTime <= dNow)
+            arrJobs.RemoveAll(Function(o) arrDue.Contains(o))
         End SyncLock
         For Each oItem As KeyValuePair(Of ISchedulerClient, ISchedulerJob) In arrDue
             Dim oJob As ISchedulerJob = oItem.Value
@@ -119,6 +119,7 @@ Public Class Server
         Else
             oResponse = oApp.Command(lConnectionID, oCommand)
         End If
+        oLog.WriteLine("Server: " & iAppIDFrom & " -> " & iAppType & " command " & oCommand.Command & " -> " & oResponse.StatusName)
     End Sub
 
     ''' <summary>

@@ -55,10 +55,6 @@ Public Class Host
         Return Task.Run(Function() Server.Execute(sLine))
     End Function
 
-    Public Shared Function StartRequest(ByVal sReceipt As String, ByVal sAmount As String, ByVal sCode As String, Optional ByVal sMore As String = "") As String
-        Return "20900 1 <xLiteRq Cmd=""Start"" PosSequenceNumber=""7""><PosData ReceiptId=""" & sReceipt & """ Amount=""" & sAmount & """ TransactionCode=""" & sCode & """ " & sMore & " /></xLiteRq>"
-    End Function
-
     Public Shared Sub WaitFor(ByVal oCondition As Func(Of Boolean), Optional ByVal iTimeout As Integer = 10000)
         Dim dEnd As DateTime = Now.AddMilliseconds(iTimeout)
         While Not oCondition()
@@ -122,3 +118,30 @@ Public Class Host
     End Sub
 
 End Class
+
+''' <summary>
+''' Pieces of the POS and dialog messages that the tests send.
+''' </summary>
+Public Module Messages
+
+    Public Function StartRequest(ByVal sReceipt As String, ByVal sAmount As String, ByVal sCode As String, Optional ByVal sMore As String = "") As String
+        Return "20900 1 <xLiteRq Cmd=""Start"" PosSequenceNumber=""7""><PosData ReceiptId=""" & sReceipt & """ Amount=""" & sAmount & """ TransactionCode=""" & sCode & """ " & sMore & " /></xLiteRq>"
+    End Function
+
+    Public Function Question(ByVal sText As String, ByVal sTimeout As String, ByVal sChildren As String) As String
+        Return "20903 1002 <DialogRq><Data DisplayText=""" & sText & """ Timeout=""" & sTimeout & """>" & sChildren & "</Data></DialogRq>"
+    End Function
+
+    Public Function BonusCard(ByVal sApp As String, ByVal sIssuer As String, ByVal sName As String) As String
+        Return sApp & " 261 <BonusRq><Data IssuerId=""" & sIssuer & """ BAN=""BAN" & sIssuer & """ UsageName=""" & sName & """ /></BonusRq>"
+    End Function
+
+    ''' <summary>
+    ''' Waits for the question with this text and clicks the choice given.
+    ''' </summary>
+    Public Sub AnswerTo(ByVal sText As String, ByVal sButton As String)
+        Host.WaitFor(Function() Host.Window("ClientDialog") IsNot Nothing AndAlso Host.Text("lblDisplay") = sText AndAlso Host.Enabled("btnIPOS1"))
+        Host.Click(sButton)
+    End Sub
+
+End Module

@@ -104,6 +104,7 @@ Public Class Server
     ''' Application 0 is the server itself: 20002 marks the sender's installation done.
     ''' </summary>
     Private Sub Redirect(ByVal iAppType As Integer, ByVal iAppIDFrom As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse)
+        Dim oApp As IApplication = Find(iAppType)
         If iAppType = 0 Then
             If oCommand.Command = 20002 AndAlso SettingsOf(Find(iAppIDFrom)) IsNot Nothing Then
                 SettingsOf(Find(iAppIDFrom)).Write("InstallationDone", CObj(True))
@@ -111,10 +112,7 @@ Public Class Server
             Else
                 oResponse = MTMSResponse.Status_UnknownCommand
             End If
-            Exit Sub
-        End If
-        Dim oApp As IApplication = Find(iAppType)
-        If oApp Is Nothing Then
+        ElseIf oApp Is Nothing Then
             oResponse = MTMSResponse.Status_NotAvailable
         Else
             oResponse = oApp.Command(lConnectionID, oCommand)

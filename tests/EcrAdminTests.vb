@@ -180,7 +180,7 @@ Public Class EcrAdminTests
         Using oHost As New Host
             Assert.True(File.Exists(Path.Combine(sEcrFolder, "Language.xml")))
             Assert.Equal("True", oHost.Run("get 20900 running"))
-            oHost.Server.Stop()
+            oHost.Stop()
             Assert.Contains("-> Status_NotAvailable", oHost.Run("20900 101"))
             Assert.Contains("-> Status_NotAvailable", oHost.Run("20903 1"))
         End Using

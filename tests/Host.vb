@@ -18,7 +18,7 @@ Public Class Host
     Private ReadOnly oLog As New StringWriter
     Public ReadOnly Server As MTMSServer.Server
 
-    Public Sub New(Optional ByVal sEcr As String = "", Optional ByVal sGui As String = "", Optional ByVal sTerminal As String = "", Optional ByVal bKeepData As Boolean = False)
+    Public Sub New(Optional ByVal sEcr As String = "", Optional ByVal sGui As String = "", Optional ByVal sTerminal As String = "", Optional ByVal bKeepData As Boolean = False, Optional ByVal bOpenWindow As Boolean = True)
         If Not bKeepData Then
             For Each sDir As String In Directory.GetDirectories(Base, "ApplicationData_*")
                 Directory.Delete(sDir, True)
@@ -37,6 +37,7 @@ Public Class Host
         Server = New MTMSServer.Server(sConfig, TextWriter.Synchronized(oLog))
         oCurrent = Me
         Server.Start()
+        If bOpenWindow Then OpenWindow()
     End Sub
 
     Public ReadOnly Property Log() As String
@@ -50,6 +51,15 @@ Public Class Host
     Public Function Run(ByVal sLine As String) As String
         Return Server.Execute(sLine)
     End Function
+
+    ''' <summary>
+    ''' Opens the window and waits for its Load. Under Mono a command's Invoke can run before
+    ''' Load, whose first state then undoes it, so the tests open the window first.
+    ''' </summary>
+    Public Sub OpenWindow()
+        Run("20903 3")
+        WaitFor(Function() Log.Contains("ClientDialog_Load"))
+    End Sub
 
     Public Function RunAsync(ByVal sLine As String) As Task(Of String)
         Return Task.Run(Function() Server.Execute(sLine))
@@ -78,6 +88,7 @@ Public Class Host
     ''' </summary>
     Public Shared Function UI(Of T)(ByVal oRead As Func(Of Form, T), Optional ByVal sWindow As String = "ClientDialog") As T
         Dim oForm As Form = Window(sWindow)
+        If oForm Is Nothing Then Return Nothing
         Return CType(oForm.Invoke(Function() oRead(oForm)), T)
     End Function
 
@@ -112,9 +123,24 @@ Public Class Host
         Click(sButton)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Private bStopped As Boolean
+
+    ''' <summary>
+    ''' Stops the server once and waits for its windows to close.
+    ''' </summary>
+    Public Sub [Stop]()
+        If bStopped Then Exit Sub
+        bStopped = True
         Server.Stop()
-        WaitFor(Function() Window("ClientDialog") Is Nothing AndAlso Window("KioskPopUp") Is Nothing)
+        Try
+            WaitFor(Function() Window("ClientDialog") Is Nothing AndAlso Window("KioskPopUp") Is Nothing)
+        Catch ex As TimeoutException
+            Throw New TimeoutException(Log, ex)
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        [Stop]()
     End Sub
 
 End Class

@@ -53,12 +53,15 @@ Public Class Host
     End Function
 
     ''' <summary>
-    ''' Opens the window and waits for its Load. Under Mono a command's Invoke can run before
-    ''' Load, whose first state then undoes it, so the tests open the window first.
+    ''' Opens the window and lets its Load end before the idle state is set again. Under Mono a
+    ''' command's Invoke can run before or during Load, whose first state then undoes it, so the
+    ''' tests open the window first.
     ''' </summary>
     Public Sub OpenWindow()
         Run("20903 3")
         WaitFor(Function() Log.Contains("ClientDialog_Load"))
+        Thread.Sleep(300)
+        Run("20903 3")
     End Sub
 
     Public Function RunAsync(ByVal sLine As String) As Task(Of String)

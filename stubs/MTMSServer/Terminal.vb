@@ -6,11 +6,9 @@ Imports Velvero.MTMSInterface
 Imports Velvero.MTMSTools
 
 Public Class Terminal
-    Implements IApplication, ISettingsProvider
+    Inherits StandIn
+    Implements ISettingsProvider
 
-    Public Event CommandConnection(ByVal lCommand As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand) Implements IApplication.CommandConnectionNoResponse
-    Public Event CommandRedirect(ByVal iAppType As Integer, ByVal iAppIDFrom As Integer, ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandRedirect
 
     ''' <summary>
     ''' The card the terminal reads and how it treats it. CVM "A" is PIN, "/" none, anything
@@ -65,18 +63,8 @@ Public Class Terminal
     Private iSession As Integer = 1
     Private iTransactionNumber As Integer
     Private bReceiptOpen As Boolean
-    Private iAppID As Integer
 
-    Public Property ApplicationID() As Integer Implements IApplication.ApplicationID
-        Get
-            Return iAppID
-        End Get
-        Set(ByVal value As Integer)
-            iAppID = value
-        End Set
-    End Property
-
-    Public ReadOnly Property Name() As String Implements IApplication.Name
+    Public Overrides ReadOnly Property Name() As String
         Get
             Return "Payment terminal stand-in"
         End Get
@@ -93,7 +81,7 @@ Public Class Terminal
         oLog.WriteLine(Now.ToString("HH:mm:ss.fff") & " Terminal " & sText)
     End Sub
 
-    Public Function Command(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand) As IMTMSResponse Implements IApplication.Command
+    Public Overrides Function Command(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand) As IMTMSResponse
         Select Case oCommand.Command
             Case 6000, 6001
                 Write("installation command " & oCommand.Command)
@@ -252,23 +240,4 @@ Public Class Terminal
         arrTotals.Clear()
         Return arr.ToArray
     End Function
-
-    Public Sub NotifyConnectionOpen(ByVal sConnectionName As String, ByVal lConnectionID As Long) Implements IApplication.NotifyConnectionOpen
-    End Sub
-
-    Public Sub NotifyConnectionClose(ByVal sConnectionName As String, ByVal lConnectionID As Long) Implements IApplication.NotifyConnectionClose
-    End Sub
-
-    Public Function AddClient(ByRef oNodeSettings As XmlNode) As Boolean Implements IApplication.AddClient
-        Return False
-    End Function
-
-    Public Function ServerStart() As Boolean Implements IApplication.ServerStart
-        Return True
-    End Function
-
-    Public Function ServerStop() As Boolean Implements IApplication.ServerStop
-        Return True
-    End Function
-
 End Class

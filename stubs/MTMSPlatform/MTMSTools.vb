@@ -332,7 +332,7 @@ Namespace Velvero.MTMSTools
         End Function
 
         Public Shared Function TeeEtuMerkki(ByVal s As String, ByVal c As String, ByVal iLen As Integer) As String
-            Return CStr(s).PadLeft(iLen, CChar(c))
+            Return If(s, "").PadLeft(iLen, CChar(c))
         End Function
 
         Public Shared Function TeeLoppuMerkki(ByVal s As String, ByVal c As String, ByVal iLen As Integer) As String

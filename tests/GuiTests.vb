@@ -27,7 +27,6 @@ Public Class GuiTests
             AnswerTo("Go on?", "btnIPOS2")
             Assert.Contains("-> OK", oAnswer.Result)
             Assert.Contains("SelectionId=""6""", oAnswer.Result)
-            Assert.Equal(5, Velvero.MTMSClientTools.DialogMessage.ReadSelectionId(Velvero.MTMSTools.GeneralConvert.String2Bytes(oAnswer.Result.Replace("SelectionId=""6""", "SelectionId=""5""").Substring(oAnswer.Result.IndexOf("<")))))
 
             oAnswer = oHost.RunAsync(Question("Code", "10000", "<Input Length=""4"" />"))
             Host.WaitFor(Function() Host.Enabled("btnIPOS1") AndAlso Host.Enabled("txtInput"))

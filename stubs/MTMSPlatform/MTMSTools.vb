@@ -31,19 +31,16 @@ Namespace Velvero.MTMSTools
     ''' </summary>
     Public Class SettingBase
 
+        Private Function Fields() As FieldInfo()
+            Return Me.GetType.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+        End Function
+
         Private Function FindField(ByVal sName As String) As FieldInfo
-            For Each oField As FieldInfo In Me.GetType.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
-                If String.Compare(oField.Name, sName, True) = 0 Then Return oField
-            Next
-            Return Nothing
+            Return Array.Find(Fields, Function(o) String.Compare(o.Name, sName, True) = 0)
         End Function
 
         Public Function List() As String()
-            Dim arr As New List(Of String)
-            For Each oField As FieldInfo In Me.GetType.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
-                arr.Add(oField.Name)
-            Next
-            Return arr.ToArray
+            Return Array.ConvertAll(Fields, Function(o) o.Name)
         End Function
 
         Public Function Read(ByVal sName As String) As Object

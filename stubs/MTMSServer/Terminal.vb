@@ -27,7 +27,7 @@ Public Class Terminal
         Protected Friend TerminalId As String = "T0000001"
         Protected Friend CardAcceptorCode As String = "000012345"
         Protected Friend ACUFrame As Boolean = False
-        Protected Friend Log As Object
+        Protected Friend ReadOnly Log As New LogWriter("Terminal.Application", "Terminal")
 
         Private Function ListSettings() As String() Implements ISettings.List
             Return List()
@@ -38,6 +38,11 @@ Public Class Terminal
         End Function
 
         Private Function WriteSetting(ByVal sSetting As String, ByRef oValue As Object) As Boolean Implements ISettings.Write
+            ' The server's log writer goes to the terminal's log, as the applications do.
+            If LCase(sSetting) = "log" Then
+                Log.TargetLog = oValue
+                Return True
+            End If
             Return Write(sSetting, oValue)
         End Function
 
@@ -76,26 +81,21 @@ Public Class Terminal
         End Get
     End Property
 
-    Private Sub Write(ByVal sText As String)
-        Dim oLog As IO.TextWriter = If(TryCast(Setting.Log, IO.TextWriter), Console.Error)
-        oLog.WriteLine(Now.ToString("HH:mm:ss.fff") & " Terminal " & sText)
-    End Sub
-
     Public Overrides Function Command(ByVal lConnectionID As Long, ByRef oCommand As IMTMSCommand) As IMTMSResponse
         Select Case oCommand.Command
             Case 6000, 6001
-                Write("installation command " & oCommand.Command)
+                Setting.Log.Write("installation command " & oCommand.Command)
                 Return MTMSResponse.Status_OK
             Case 10
                 Dim oRequest As New ManCommand With {.ACUFrame = Setting.ACUFrame}
                 Try
                     oRequest.PacketSet(oCommand.Data)
                 Catch ex As Exception
-                    Write("packet does not decode: " & ex.Message)
+                    Setting.Log.Write("packet does not decode: " & ex.Message)
                     Return MTMSResponse.Status_FAILED
                 End Try
                 Dim oAnswer As New ManCommand With {.ACUFrame = Setting.ACUFrame, .PacketType = oRequest.PacketType, .ApplicationType = oRequest.ApplicationType, .Command = oRequest.Command}
-                Write("command " & oRequest.Command)
+                Setting.Log.Write("command " & oRequest.Command)
                 Select Case oRequest.Command
                     Case 251
                         If bReceiptOpen Then oAnswer.Status = MTMSStatus.AlreadyExists Else bReceiptOpen = True
@@ -106,7 +106,7 @@ Public Class Terminal
                         Try
                             oAnswer.Data = Payment(oRequest.Data)
                         Catch ex As Exception
-                            Write("payment request does not decode: " & ex.Message)
+                            Setting.Log.Write("payment request does not decode: " & ex.Message)
                             Return MTMSResponse.Status_FAILED
                         End Try
                     Case Else
@@ -131,7 +131,7 @@ Public Class Terminal
         Dim oAnswer As New BER_TLV
         Dim iType As Integer = oRequest.ReadTAG_Integer(Tag(iTransactionType))
         Dim iAmount As Integer = oRequest.ReadTAG_Integer(Tag(iAmountAuthorized))
-        Write("transaction type " & iType & " amount " & iAmount & vbCrLf & oRequest.DebugMessage)
+        Setting.Log.Write("transaction type " & iType & " amount " & iAmount & vbCrLf & oRequest.DebugMessage)
 
         Select Case iType
             Case 6
@@ -186,7 +186,7 @@ Public Class Terminal
         Dim sCard As String = Setting.CardName & vbLf & sCVM & vbLf & "REF " & GeneralConvert.Bytes2Hex(bArchive) & vbLf & sResult & vbLf
         oAnswer.WriteTAG(Tag(&H9F993A), GeneralConvert.String2Bytes(sReceipt & "CARD ****" & Right(Setting.Pan, 4) & vbLf & sCard & ChrW(0)))
         oAnswer.WriteTAG(Tag(&H9F9939), GeneralConvert.String2Bytes(sReceipt & "CARD " & Setting.Pan & vbLf & sCard & ChrW(0)))
-        Write(sTypeName & " " & sResult)
+        Setting.Log.Write(sTypeName & " " & sResult)
 
         If bApproved Then
             If Not arrTotals.ContainsKey(Setting.CardName) Then arrTotals(Setting.CardName) = New Totals

@@ -411,7 +411,7 @@ Public Class GUI
                     Dim oNode As XmlNode
                     ' Commands that need the dialog start it on demand on a pool thread. The loop
                     ' then polls every 100 ms for up to DialogWait ms (5000 by default) until
-                    ' ThreadDialog has created the form.
+                    ' ThreadDialog has created the form and its window, so that its Load comes first.
                     If oDialog Is Nothing Then
                         Log.Write("No dialog window - starting..")
 
@@ -422,7 +422,7 @@ Public Class GUI
 
                         Do While Setting.DialogWait > Now.Ticks \ 10000 - lStartingtime
                             Thread.Sleep(100)
-                            If Not oDialog Is Nothing Then Exit Do
+                            If Not oDialog Is Nothing AndAlso oDialog.IsHandleCreated Then Exit Do
                         Loop
 
                         If oDialog Is Nothing Then
@@ -453,7 +453,7 @@ Public Class GUI
 
                                 Do While Setting.DialogWait > Now.Ticks \ 10000 - lStartingtime
                                     Thread.Sleep(100)
-                                    If Not oPopUp Is Nothing Then Exit Do
+                                    If Not oPopUp Is Nothing AndAlso oPopUp.IsHandleCreated Then Exit Do
                                 Loop
 
                                 If oPopUp Is Nothing Then
@@ -498,6 +498,7 @@ Public Class GUI
                                 ' ListShow returns 0 when the request XML or its DialogRq/Data
                                 ' node cannot be read. That is reported as busy rather than shown.
                                 If lTimeOut = 0 Then
+                                    SetFormState(eLastState)
                                     Return New MTMSResponse(MTMSStatus.Status_TerminalBusy)
                                 End If
 
@@ -1729,8 +1730,9 @@ Public Class GUI
             SetBtn(oDialog.btn8, 7, eState)
 
             ' Stored only after the buttons are updated. A failure earlier in this method leaves
-            ' the previous state recorded.
-            iFormState = eState
+            ' the previous state recorded. MAXIMIZED, MINIMIZED and HIDDEN only change the window
+            ' and choose no Exec, so they are not recorded.
+            If eState < FormState.MAXIMIZED Then iFormState = eState
 
         Catch
 

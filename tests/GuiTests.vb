@@ -6,15 +6,16 @@ Public Class GuiTests
 
     <Fact>
     Public Sub StartStopCloseAndMaximizeTheTransactionWindow()
-        Using oHost As New Host(sGui:="DebugMode=True", bOpenWindow:=False)
+        Using oHost As New Host(sGui:="DebugMode=True")
             Assert.Contains("-> OK", oHost.Run("20903 1"))
-            Host.WaitFor(Function() oHost.Log.Contains("ClientDialog_Load"))
-            oHost.Run("20903 1")
             Assert.Equal("Transaction in progress", Host.Text("lblDisplayInfo"))
-            Assert.Contains("-> OK", oHost.Run("20903 3"))
-            Assert.Equal("", Host.Text("lblDisplayInfo"))
+            Assert.True(Host.Enabled("btn5"))
             Assert.Contains("-> OK", oHost.Run("20903 6004"))
             Assert.Contains("SetFormState MAXIMIZED", oHost.Log)
+            Host.Click("btn5")
+            Host.WaitFor(Function() oHost.Log.Contains("Server: 20903 -> 20900 command 5006 -> OK"))
+            Assert.Contains("-> OK", oHost.Run("20903 3"))
+            Assert.Equal("", Host.Text("lblDisplayInfo"))
             Assert.Contains("-> OK", oHost.Run("20903 2"))
             Host.WaitFor(Function() Host.Window("ClientDialog") Is Nothing)
         End Using
@@ -38,13 +39,14 @@ Public Class GuiTests
             Assert.Contains("-> Status_FAILED", oHost.Run(Question("Anyone?", "300", "<Selection Id=""1"" Text=""Yes"" />")))
             Assert.False(Host.Enabled("btnIPOS1"))
             Assert.Contains("-> Status_TerminalBusy", oHost.Run("20903 1002 <DialogRq>"))
+            Assert.True(Host.Enabled("btn1"))
         End Using
     End Sub
 
     <Fact>
     Public Sub DisplayTextIsShownForItsTimeOrAtOnce()
         Using oHost As New Host
-                        oHost.Run("20903 1")
+            oHost.Run("20903 1")
             Assert.Contains("-> OK", oHost.Run("20903 1004 <DialogRq><Data CmdType=""D"" Timeout=""100"" DisplayText=""Hello"" /></DialogRq>"))
             Assert.Equal("Hello", Host.Text("lblDisplay"))
             Assert.True(Host.Enabled("btn8"))
@@ -68,6 +70,7 @@ Public Class GuiTests
     <Fact>
     Public Sub LanguageIsReloadedAndTheLanguageButtonSwitchesIt()
         Using oHost As New Host
+            oHost.Run("20903 3")
             Assert.Equal("End of day", Host.Text("btn1"))
             Assert.Equal("True", oHost.Run("set 20903 Language fi"))
             Assert.Contains("-> OK", oHost.Run("20903 5008"))
@@ -98,6 +101,7 @@ Public Class GuiTests
     <Fact>
     Public Sub ConfiguredButtonsRunTheirActionsByState()
         Using oHost As New Host
+            oHost.Run("20903 3")
             Host.Click("btn1")
             Host.WaitFor(Function() Host.Text("lblMessage") = "Ready")
             Assert.Contains("Server: 20903 -> 20900 command 101 -> OK", oHost.Log)
@@ -172,7 +176,7 @@ Public Class GuiTests
 
     <Fact>
     Public Sub SettingsStatsStartAndStop()
-        Using oHost As New Host(sGui:="LoadOnStartUp=True", bOpenWindow:=False)
+        Using oHost As New Host(sGui:="LoadOnStartUp=True")
             Host.WaitFor(Function() Host.Window("ClientDialog") IsNot Nothing)
             Assert.True(File.Exists(Path.Combine(Host.Base, "ApplicationData_20903", "Gui.xml")))
             Assert.Equal("AppGUI", oHost.Run("get 20903 shortname"))

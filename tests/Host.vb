@@ -18,7 +18,7 @@ Public Class Host
     Private ReadOnly oLog As New StringWriter
     Public ReadOnly Server As MTMSServer.Server
 
-    Public Sub New(Optional ByVal sEcr As String = "", Optional ByVal sGui As String = "", Optional ByVal sTerminal As String = "", Optional ByVal bKeepData As Boolean = False, Optional ByVal bOpenWindow As Boolean = True)
+    Public Sub New(Optional ByVal sEcr As String = "", Optional ByVal sGui As String = "", Optional ByVal sTerminal As String = "", Optional ByVal bKeepData As Boolean = False)
         If Not bKeepData Then
             For Each sDir As String In Directory.GetDirectories(Base, "ApplicationData_*")
                 Directory.Delete(sDir, True)
@@ -37,7 +37,6 @@ Public Class Host
         Server = New MTMSServer.Server(sConfig, TextWriter.Synchronized(oLog))
         oCurrent = Me
         Server.Start()
-        If bOpenWindow Then OpenWindow()
     End Sub
 
     Public ReadOnly Property Log() As String
@@ -51,18 +50,6 @@ Public Class Host
     Public Function Run(ByVal sLine As String) As String
         Return Server.Execute(sLine)
     End Function
-
-    ''' <summary>
-    ''' Opens the window and lets its Load end before the idle state is set again. Under Mono a
-    ''' command's Invoke can run before or during Load, whose first state then undoes it, so the
-    ''' tests open the window first.
-    ''' </summary>
-    Public Sub OpenWindow()
-        Run("20903 3")
-        WaitFor(Function() Log.Contains("ClientDialog_Load"))
-        Thread.Sleep(300)
-        Run("20903 3")
-    End Sub
 
     Public Function RunAsync(ByVal sLine As String) As Task(Of String)
         Return Task.Run(Function() Server.Execute(sLine))

@@ -357,8 +357,8 @@ Public Class ECRInterface
 	''' </summary>
 	Private LoyaltyCardCounter As Int32
 	''' <summary>
-	''' The last approved receipt id, amount and terminal type, kept for the duplicate check.
-	''' iLastType -1 matches no accepted code before the first approval.
+	''' The last approved receipt id, amount and POS transaction code, kept for the duplicate
+	''' check. iLastType -1 matches no accepted code before the first approval.
 	''' </summary>
 	Private iLastReceipt As Int32
 	Private iLastAmount As Int32
@@ -468,7 +468,7 @@ Public Class ECRInterface
 						Log.AppError("SettingWrite", "Failed to parse Setting.CloseBatchTime " & sTime)
 						' If parsing fails, the close time falls back to about two minutes
 						' from now.
-						oCmpDate = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute + 2, Now.Second)
+						oCmpDate = New DateTime(Now.Year, Now.Month, Now.Day, Now.Hour, 0, Now.Second).AddMinutes(Now.Minute + 2)
 					End Try
 				Case "polldelay"
 					Setting.PollDelay = CInt(oValue)
@@ -995,7 +995,7 @@ Public Class ECRInterface
 								' Saved for the duplicate check of the next request.
 								iLastAmount = oSentTags.ReadTAG_Integer(eTag2Str(eTag.AmountAuthorized))
 								If Not IsBonus Then
-									iLastType = oSentTags.ReadTAG_Bytes(eTag2Str(eTag.TransactionType))(0)
+									iLastType = CInt(sTransactionType)
 								End If
 
 								If Setting.UseExtensions Then
@@ -1895,7 +1895,7 @@ Public Class ECRInterface
 						' request (bRetry) skips both checks.
 						If Setting.AskDoubleCheckConfirm = True AndAlso Setting.DoubleChecker = True Then
 							' Compares the POS attributes with the receipt id, amount and
-							' terminal type stored at the last approved transaction; VB
+							' transaction code stored at the last approved transaction; VB
 							' converts the strings for the comparison.
 							If oMessage.GetAttributeValue("PosData", "ReceiptId") = iLastReceipt AndAlso oMessage.GetAttributeValue("PosData", "Amount") = iLastAmount AndAlso oMessage.GetAttributeValue("PosData", "TransactionCode") = iLastType Then
 								If Not GetConfirm(Me.GetTextByEnum(ECRInterface.eMessages.DoubleCheckText)) Then
@@ -2239,7 +2239,7 @@ Public Class ECRInterface
 				Case XmlMessage.eCommand.Stop_Request_Response
 					' Sent to the POS in seconds: 10000 ms gives "10".
 					oResp.SetAttributeValue("EftData", "Timeout", CStr(Setting.WaitResultTimeout / 1000))
-					oMessage.AddResponseStatus("0", "OK")
+					oResp.AddResponseStatus("0", "OK")
 
 				Case Else
 					'Message not supported
@@ -2290,7 +2290,7 @@ Public Class ECRInterface
 
 				Case XmlMessage.eCommand.Stop_Request_Response
 					oResp.SetAttributeValue("EftData", "Timeout", Setting.WaitResultTimeout / 1000)
-					oMessage.AddResponseStatus("0", "OK")
+					oResp.AddResponseStatus("0", "OK")
 
 				Case Else
 					'Message not supported
@@ -3171,12 +3171,12 @@ Public Class ECRInterface
 		Dim oResp As ManCommand
 		Dim iTransactionStatus As Int32
 
-		Try
-			If Not oMux.WaitOne(Setting.WaitMutexTimeout) Then
-				Log.Write("DoEndOfDay:WaitMutexTimeout")
-				Return False
-			End If
+		If Not oMux.WaitOne(Setting.WaitMutexTimeout) Then
+			Log.Write("DoEndOfDay:WaitMutexTimeout")
+			Return False
+		End If
 
+		Try
 			ClearTransactionData()
 			oCmd = New MTMSTools.BER_TLV()
 			oCmd.WriteTAG(eTag2Tag(eTag.TransactionType), GeneralConvert.Byte2Bytes(&H6))
@@ -3242,8 +3242,6 @@ Public Class ECRInterface
 			Return False
 
 		Finally
-			' Also runs when WaitOne failed; ReleaseMutex then returns False and leaves the
-			' other holder's lock in place.
 			ClearTransactionData()
 			oMux.ReleaseMutex()
 		End Try
@@ -3254,12 +3252,12 @@ Public Class ECRInterface
 		Dim bytes As Byte()
 		Dim oResp As ManCommand
 
-		Try
-			If Not oMux.WaitOne(Setting.WaitMutexTimeout) Then
-				Log.Write("SendOffLineTransactions:WaitMutexTimeout")
-				Return False
-			End If
+		If Not oMux.WaitOne(Setting.WaitMutexTimeout) Then
+			Log.Write("SendOffLineTransactions:WaitMutexTimeout")
+			Return False
+		End If
 
+		Try
 			Dim iTransactionStatus As Int32
 
 			oCmd = New MTMSTools.BER_TLV()
@@ -3306,12 +3304,12 @@ Public Class ECRInterface
 		Dim bytes As Byte()
 		Dim oResp As ManCommand
 
-		Try
-			If Not oMux.WaitOne(Setting.WaitMutexTimeout) Then
-				Log.Write("GetBankParameters:WaitMutexTimeout")
-				Return False
-			End If
+		If Not oMux.WaitOne(Setting.WaitMutexTimeout) Then
+			Log.Write("GetBankParameters:WaitMutexTimeout")
+			Return False
+		End If
 
+		Try
 			Dim iTransactionStatus As Int32
 
 			oCmd = New MTMSTools.BER_TLV()

@@ -411,7 +411,7 @@ Public Class GUI
                     Dim oNode As XmlNode
                     ' Commands that need the dialog start it on demand on a pool thread. The loop
                     ' then polls every 100 ms for up to DialogWait ms (5000 by default) until
-                    ' ThreadDialog has created the form and its window, so that its Load comes first.
+                    ' ClientDialog_Load has handed out the form, so that its Load comes first.
                     If oDialog Is Nothing Then
                         Log.Write("No dialog window - starting..")
 
@@ -422,7 +422,7 @@ Public Class GUI
 
                         Do While Setting.DialogWait > Now.Ticks \ 10000 - lStartingtime
                             Thread.Sleep(100)
-                            If Not oDialog Is Nothing AndAlso oDialog.IsHandleCreated Then Exit Do
+                            If Not oDialog Is Nothing Then Exit Do
                         Loop
 
                         If oDialog Is Nothing Then
@@ -453,7 +453,7 @@ Public Class GUI
 
                                 Do While Setting.DialogWait > Now.Ticks \ 10000 - lStartingtime
                                     Thread.Sleep(100)
-                                    If Not oPopUp Is Nothing AndAlso oPopUp.IsHandleCreated Then Exit Do
+                                    If Not oPopUp Is Nothing Then Exit Do
                                 Loop
 
                                 If oPopUp Is Nothing Then
@@ -1291,9 +1291,9 @@ Public Class GUI
 
                 oStats.DialogStarted += 1
                 Log.Write("ClientDialog Thread started " & oStats.DialogStarted)
-                oDialog = New ClientDialog()
-                AddHandler oDialog.Load, AddressOf ClientDialog_Load
-                oDialog.ShowDialog()
+                Dim oForm As New ClientDialog()
+                AddHandler oForm.Load, AddressOf ClientDialog_Load
+                oForm.ShowDialog()
                 Log.Write("ClientDialog Thread closed " & oStats.DialogStarted)
 
             End If
@@ -1320,10 +1320,10 @@ Public Class GUI
 
                 oStats.PopUpStarted += 1
                 Log.Write("PopUp Thread started " & oStats.PopUpStarted)
-                oPopUp = New KioskPopUp()
+                Dim oForm As New KioskPopUp()
 
-                AddHandler oPopUp.Load, AddressOf PopUp_Load
-                oPopUp.ShowDialog()
+                AddHandler oForm.Load, AddressOf PopUp_Load
+                oForm.ShowDialog()
                 Log.Write("PopUp Thread closed " & oStats.PopUpStarted)
 
             End If
@@ -1346,6 +1346,7 @@ Public Class GUI
         Try
 
             Log.Warning("PopUp_Load")
+            oPopUp = CType(sender, KioskPopUp)
 
             oPopUp.Text = sLongName
             oPopUp.lblDisplay.Text = ""
@@ -1452,6 +1453,7 @@ Public Class GUI
         Try
 
             Log.Write("ClientDialog_Load")
+            oDialog = CType(sender, ClientDialog)
 
             SetFormState(FormState.STARTUP)
 

@@ -48,7 +48,7 @@ Public Class EcrPaymentTests
     Public Sub StopRequestGivesTheTimeoutAndOtherMessagesAreUnsupported()
         Using oHost As New Host
             Dim sAnswer As String = oHost.Run("20900 1 <xLiteRq Cmd=""Stop"" />")
-            Assert.Contains("<xLiteRs Cmd=""Stop""><EftData Timeout=""10"" /></xLiteRs>", sAnswer)
+            Assert.Contains("<xLiteRs Cmd=""Stop""><EftData Timeout=""10"" /><Status Code=""0"" Text=""OK"" /></xLiteRs>", sAnswer)
             Assert.Contains("<Status Code=""0"" Text=""Unsupported message"" />", oHost.Run("20900 1 <xLiteRq Cmd=""Status"" />"))
         End Using
     End Sub
@@ -83,6 +83,8 @@ Public Class EcrPaymentTests
             Assert.Contains("<Status Code=""17""", oHost.Run(StartRequest("55", "700", "0")))
             Assert.Contains("CmdType=""D"" Timeout="""" DisplayText=""Duplicate transaction refused""", oHost.Log)
             Assert.Contains("<Status Code=""0""", oHost.Run(StartRequest("55", "701", "0")))
+            Assert.Contains("<Status Code=""0""", oHost.Run(StartRequest("56", "700", "1")))
+            Assert.Contains("<Status Code=""17""", oHost.Run(StartRequest("56", "700", "1")))
         End Using
     End Sub
 
@@ -150,8 +152,10 @@ Public Class EcrPaymentTests
             Dim sBusy As String = oHost.Run(StartRequest("2", "900", "0"))
             Assert.Contains("RetryStatus=""1""", sBusy)
             Assert.Contains("<Status Code=""2"" Text=""Terminal is busy"" />", sBusy)
+            Assert.Contains("-> Status_FAILED", oHost.Run("20900 101"))
             Host.Click("btnIPOS1")
             Assert.Contains("<Status Code=""0"" Text=""OK"" />", oFirst.Result)
+            Assert.Contains("Amount=""900""", oFirst.Result)
         End Using
     End Sub
 

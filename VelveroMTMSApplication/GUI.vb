@@ -411,7 +411,8 @@ Public Class GUI
                     Dim oNode As XmlNode
                     ' Commands that need the dialog start it on demand on a pool thread. The loop
                     ' then polls every 100 ms for up to DialogWait ms (5000 by default) until
-                    ' ClientDialog_Load has handed out the form, so that its Load comes first.
+                    ' the form handed out by ClientDialog_Load takes an Invoke, which under Mono
+                    ' is only once its Load has ended, so that its Load comes first.
                     If oDialog Is Nothing Then
                         Log.Write("No dialog window - starting..")
 
@@ -422,7 +423,7 @@ Public Class GUI
 
                         Do While Setting.DialogWait > Now.Ticks \ 10000 - lStartingtime
                             Thread.Sleep(100)
-                            If Not oDialog Is Nothing Then Exit Do
+                            If Not oDialog Is Nothing AndAlso oDialog.InvokeRequired Then Exit Do
                         Loop
 
                         If oDialog Is Nothing Then
@@ -453,7 +454,7 @@ Public Class GUI
 
                                 Do While Setting.DialogWait > Now.Ticks \ 10000 - lStartingtime
                                     Thread.Sleep(100)
-                                    If Not oPopUp Is Nothing Then Exit Do
+                                    If Not oPopUp Is Nothing AndAlso oPopUp.InvokeRequired Then Exit Do
                                 Loop
 
                                 If oPopUp Is Nothing Then

@@ -353,7 +353,7 @@ Public Class ECRInterface
 	''' </summary>
 	Private LoyaltyCards As String(,) = New String(2, 3) {}
 	''' <summary>
-	''' The number of cards stored; InsertLoyaltyCards keeps it at most 3.
+	''' The number of cards stored; InsertLoyaltyCards keeps it at most 4.
 	''' </summary>
 	Private LoyaltyCardCounter As Int32
 	''' <summary>
@@ -1130,12 +1130,15 @@ Public Class ECRInterface
 						iStatus = GetReceivedTag_Integer(eTag2Str(eTag.TransactionStatus))
 
 						' Loyalty was not approved. The POS still gets the payment receipts,
-						' and False lets the caller offer a retry.
+						' and False lets the caller offer a retry. Copies are handled, so that
+						' a retry adds the bonus receipt to the stored receipts as they came.
 						If iStatus <> 0 Then
-							HandleReceipt(sCurrentControlReceipt)
-							HandleReceipt(sCurrentCustomerReceipt)
-							.SetAttributeValue("EftData", "ControlReceipt", sCurrentControlReceipt)
-							.SetAttributeValue("EftData", "CustomerReceipt", sCurrentCustomerReceipt)
+							Dim sControlReceipt As String = sCurrentControlReceipt
+							Dim sCustomerReceipt As String = sCurrentCustomerReceipt
+							HandleReceipt(sControlReceipt)
+							HandleReceipt(sCustomerReceipt)
+							.SetAttributeValue("EftData", "ControlReceipt", sControlReceipt)
+							.SetAttributeValue("EftData", "CustomerReceipt", sCustomerReceipt)
 
 							Return False
 						End If
@@ -1453,20 +1456,23 @@ Public Class ECRInterface
 				sBuilder.Append(AddReceiptText(GetTextByEnum(eMessages.Auth), GetReceivedTag_String(eTag2Str(eTag.AuthCode), False) & "-" & GetReceivedTag_String(eTag2Str(eTag.AuthResponseCode), False), bCustomer) & vbNewLine)
 			End If
 
+			Dim sReceipt As String = sBuilder.ToString
+
 			'Convert eftletters to dos characters if requested
-			If Setting.ReceiptConvertToDos = True Then Me.ConvertToDos(sBuilder.ToString)
+			If Setting.ReceiptConvertToDos = True Then Me.ConvertToDos(sReceipt)
 
 			'Create receipt XML if requested
-			If Setting.w3cXML = True Then GeneralConvert.Str2Xml(sBuilder.ToString)
+			If Setting.w3cXML = True Then sReceipt = GeneralConvert.Str2Xml(sReceipt)
 
 			'Remove Printer related control characters if needed
-			If Setting.CompactReceipt = False Then Me.RemovePrinterControlChars(sBuilder.ToString)
+			If Setting.CompactReceipt = False Then Me.RemovePrinterControlChars(sReceipt)
 
-			'Add carriage return characters to receipt
+			' The lines already end in CR LF, so the carriage returns go to a copy that is not
+			' used; each LF would otherwise become CR CR LF.
 			If Setting.AddCarriageReturn = True Then Me.AddCarriageReturn(sBuilder.ToString)
 
 			'Create receipt
-			Return sBuilder.ToString
+			Return sReceipt
 
 		Catch
 			Log.AppError("CreateReceipt")
@@ -1827,9 +1833,9 @@ Public Class ECRInterface
 #Region " Command_ Functions"
 	''' <summary>
 	''' Runs one till request end to end: the card payment, the optional loyalty steps and the
-	''' receipts. The Finally block always closes the GUI and releases oMux. This includes the
-	''' early returns made before the mutex was taken; ReleaseMutex then returns False because
-	''' this thread is not the owner.
+	''' receipts. The Finally block closes the GUI once oMux is taken, and always releases oMux.
+	''' This includes the early returns made before the mutex was taken; ReleaseMutex then
+	''' returns False because this thread is not the owner.
 	''' </summary>
 	Private Function Command1_ProcessMessage(ByVal sData As Byte()) As IMTMSResponse
 		Dim Resp As IMTMSResponse
@@ -1840,6 +1846,7 @@ Public Class ECRInterface
 		Dim arrBytes As Byte()
 		Dim RespClose As IMTMSResponse
 		Dim iWaitDialogSelectionState As Int32
+		Dim bMuxTaken As Boolean
 
 		Try
 			Dim oMessage As IXmlMessage = New XmlLite
@@ -1863,6 +1870,7 @@ Public Class ECRInterface
 				' Mux was not released
 				Return ReturnFromError(eMessages.MutexNotReleased, oResp)
 			End If
+			bMuxTaken = True
 
 			Select Case oMessage.Cmd
 
@@ -2124,9 +2132,9 @@ Public Class ECRInterface
 										'Add dialog selection
 										iSelectionState = GetConfirmMultiple(GetTextByEnum(ECRInterface.eMessages.MultipleLoyalties), LoyaltyCardCounter, LoyaltyCards(2, 0), LoyaltyCards(2, 1), LoyaltyCards(2, 2), LoyaltyCards(2, 3))
 
-										' The GUI request failed, so the POS gets only the
-										' payment receipts.
-										If iSelectionState = -1 Then
+										' The GUI request failed or gave no valid choice, so
+										' the POS gets only the payment receipts.
+										If iSelectionState <= 0 Then
 											'Timeout in MultipleLoyalties select
 											Log.Write("Timeout in MultipleLoyalties Select")
 											ReadReceivedTagsBonus(oResp, True, False)
@@ -2243,7 +2251,7 @@ Public Class ECRInterface
 
 				Case Else
 					'Message not supported
-					oResp.AddResponseStatus("0", GetTextByEnum(eMessages.UnsupportedMessage))
+					oResp.AddResponseStatus(CStr(eMessages.UnsupportedMessage), GetTextByEnum(eMessages.UnsupportedMessage))
 
 			End Select
 
@@ -2256,9 +2264,9 @@ Public Class ECRInterface
 			Return MTMSResponse.Status_FAILED
 		Finally
 			'
-			' Close the GUI
+			' Close the GUI, unless it belongs to the holder of the Mux
 			'
-			RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(3), RespClose)
+			If bMuxTaken Then RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(3), RespClose)
 
 			' Release the Mutex
 			oMux.ReleaseMutex()
@@ -2294,7 +2302,7 @@ Public Class ECRInterface
 
 				Case Else
 					'Message not supported
-					oResp.AddResponseStatus("0", GetTextByEnum(eMessages.UnsupportedMessage))
+					oResp.AddResponseStatus(CStr(eMessages.UnsupportedMessage), GetTextByEnum(eMessages.UnsupportedMessage))
 
 			End Select
 
@@ -3133,7 +3141,7 @@ Public Class ECRInterface
 			End If
 
 			Dim i As Integer
-			For i = 0 To LoyaltyCardCounter
+			For i = 0 To Math.Min(LoyaltyCardCounter, 3)
 				If LoyaltyCards(0, i) = oNode.Attributes("IssuerId").Value Then
 					LoyaltyCards(0, i) = oNode.Attributes("IssuerId").Value
 					LoyaltyCards(1, i) = oNode.Attributes("BAN").Value
@@ -3144,7 +3152,10 @@ Public Class ECRInterface
 				End If
 			Next
 
+			' After a fourth card the counter stays at 4, and a fifth new issuer overwrites
+			' column 3.
 			If Not FirstLoyalty Then
+				If LoyaltyCardCounter = 4 Then LoyaltyCardCounter = 3
 				LoyaltyCards(0, LoyaltyCardCounter) = oNode.Attributes("IssuerId").Value
 				LoyaltyCards(1, LoyaltyCardCounter) = oNode.Attributes("BAN").Value
 				LoyaltyCards(2, LoyaltyCardCounter) = oNode.Attributes("UsageName").Value
@@ -3152,10 +3163,6 @@ Public Class ECRInterface
 				Log.Debug(LoyaltyCards(0, LoyaltyCardCounter) & " " & LoyaltyCards(1, LoyaltyCardCounter) & " " & LoyaltyCards(2, LoyaltyCardCounter))
 				LoyaltyCardCounter += 1
 			End If
-			' After a fourth card the counter stays at 3, so a fifth new issuer overwrites
-			' column 3.
-			If LoyaltyCardCounter = 4 Then LoyaltyCardCounter = 3
-
 			Return True
 		Catch
 			Log.AppError("InsertLoyaltyCards")
@@ -3459,12 +3466,15 @@ Public Class ECRInterface
 				oResp.AddResponseStatus(eMessage, GetTextByEnum(eMessage))
 			End If
 
-			' Write the error description to the status text tag for the receipt
+			' Write the error description to the status text tag for the receipt. A busy
+			' terminal's tags belong to the holder of oMux, so that answer has no receipt.
 			sDescription = GetTextByEnum(eMessages.Interrupted) & vbNewLine & GetTextByEnum(eMessage)
 
-			oReceivedTags.WriteTAG(eTag2Str(eTag.StatusText), GeneralConvert.String2Bytes(sDescription))
+			If Not eMessage = eMessages.MutexNotReleased Then
+				oReceivedTags.WriteTAG(eTag2Str(eTag.StatusText), GeneralConvert.String2Bytes(sDescription))
 
-			oResp.SetAttributeValue("EftData", "CustomerReceipt", CreateReceipt(True))
+				oResp.SetAttributeValue("EftData", "CustomerReceipt", CreateReceipt(True))
+			End If
 
 			' RetryStatus 1 tells the POS the terminal was busy.
 			If eMessage = eMessages.MutexNotReleased Then

@@ -523,10 +523,9 @@ Public Class GUI
 
                             Log.Write(GeneralConvert.Bytes2String(oCommand.Data))
 
-                            oDialogCmd = oCommand
                             Dim oDocument As New XmlDocument
                             Try
-                                oDocument.LoadXml(GeneralConvert.Bytes2String(oDialogCmd.Data))
+                                oDocument.LoadXml(GeneralConvert.Bytes2String(oCommand.Data))
                             Catch
                                 Log.Write("Failed to load dialog message")
                             End Try
@@ -541,6 +540,8 @@ Public Class GUI
                             End If
 
                             SyncLock Me
+                                ' Set under the lock, so that an open question keeps its request.
+                                oDialogCmd = oCommand
 
                                 ' A missing DialogRq/Data node is only logged above. The attribute
                                 ' reads then throw, and the outer handler answers Status_FAILED.
@@ -551,7 +552,7 @@ Public Class GUI
                                         oPopUp.Invoke(New EventHandler(AddressOf PopUpShow))
                                     End If
 
-                                    If oNode.Attributes("Timeout").Value = "" Then
+                                    If oNode.Attributes("Timeout") Is Nothing OrElse oNode.Attributes("Timeout").Value = "" Then
                                         ' DisplayTimer is in seconds as text, so the default "3"
                                         ' pauses for 3000 ms. A Timeout attribute is already in
                                         ' ms. The lock is held during the pause, so other dialog
@@ -564,8 +565,8 @@ Public Class GUI
                                     SetDisplayBackColor(Color.White)
                                     Return MTMSResponse.Status_OK
 
-                                ElseIf oNode.Attributes("CmdType").Value = "A" And oNode.Attributes("EventId").Value = "100257" Then
-                                    oDialog.btn8.Enabled = False
+                                ElseIf oNode.Attributes("CmdType").Value = "A" AndAlso Not oNode.Attributes("EventId") Is Nothing AndAlso oNode.Attributes("EventId").Value = "100257" Then
+                                    oDialog.Invoke(New MethodInvoker(Sub() oDialog.btn8.Enabled = False))
                                 End If
 
                                 oDialog.Invoke(New EventHandler(AddressOf DialogShow))
@@ -1159,7 +1160,12 @@ Public Class GUI
             End If
 
             If oExec.EnabledAfter Then
-                CType(sender, Button).Enabled = True
+                If sender Is oPicBox Then
+                    oPicBox.Enabled = True
+                    oPicBox.Image = Me.oCancelPic
+                Else
+                    CType(sender, Button).Enabled = True
+                End If
             End If
         Catch
 
@@ -1285,6 +1291,7 @@ Public Class GUI
     ''' until the window closes.
     ''' </summary>
     Private Sub ThreadDialog(ByVal oData As Object)
+        Dim oForm As ClientDialog
 
         Try
 
@@ -1292,7 +1299,7 @@ Public Class GUI
 
                 oStats.DialogStarted += 1
                 Log.Write("ClientDialog Thread started " & oStats.DialogStarted)
-                Dim oForm As New ClientDialog()
+                oForm = New ClientDialog()
                 AddHandler oForm.Load, AddressOf ClientDialog_Load
                 oForm.ShowDialog()
                 Log.Write("ClientDialog Thread closed " & oStats.DialogStarted)
@@ -1305,15 +1312,16 @@ Public Class GUI
 
         Finally
 
-            ' Cleared when the window closes or fails, so the next command that needs the dialog
-            ' starts a new one.
-            oDialog = Nothing
+            ' Cleared when this thread's window closes or fails, so the next command that needs
+            ' the dialog starts a new one. A thread that found a window open leaves it.
+            If oDialog Is oForm Then oDialog = Nothing
 
         End Try
 
     End Sub
 
     Private Sub ThreadPopUp(ByVal oData As Object)
+        Dim oForm As KioskPopUp
 
         Try
 
@@ -1321,11 +1329,15 @@ Public Class GUI
 
                 oStats.PopUpStarted += 1
                 Log.Write("PopUp Thread started " & oStats.PopUpStarted)
-                Dim oForm As New KioskPopUp()
+                oForm = New KioskPopUp()
 
                 AddHandler oForm.Load, AddressOf PopUp_Load
                 oForm.ShowDialog()
                 Log.Write("PopUp Thread closed " & oStats.PopUpStarted)
+                ' The pictures PopUp_Load loaded are released with the closed pop-up.
+                For Each oPicture As Image In {oForm.BackgroundImage, oCancelPic, oCancelDisabledPic, oClosePic}
+                    If Not oPicture Is Nothing Then oPicture.Dispose()
+                Next
 
             End If
 
@@ -1335,8 +1347,9 @@ Public Class GUI
 
         Finally
 
-            ' Cleared on close, so the next unattended command starts a new pop-up.
-            oPopUp = Nothing
+            ' Cleared when this thread's pop-up closes, so the next unattended command starts a
+            ' new pop-up. A thread that found a pop-up open leaves it.
+            If oPopUp Is oForm Then oPopUp = Nothing
 
         End Try
 
@@ -1539,13 +1552,13 @@ Public Class GUI
                 Case FormState.IDLE
 
                     oDialog.lblDisplay.BackColor = Color.White
-                    oDialog.lblDisplayInfo.Text = GetTextByEnum(eMessages.lblDisplayInfoWaitingForPOS)
                     oDialog.lblDisplayInfo.BackColor = Color.Empty
                     SetMessage("", eSetMessage.Normal, False)
                     oDialog.txtInput.Text = ""
                     oDialog.lblDisplay.Text = ""
                     oDialog.lblMessage.Text = ""
                     oDialog.lblDisplayInfo.Text = ""
+                    oDialog.lblDisplayInfo.Text = GetTextByEnum(eMessages.lblDisplayInfoWaitingForPOS)
                     DisableTxtInput()
 
                     If Setting.Unattended = False Then
@@ -1969,6 +1982,7 @@ Public Class GUI
                         SetTxtInput(CInt(oNode.Attributes("Length").Value))
                         oBtn = oDialog.btnIPOS1
                         iBtn = 1
+                        arrButtons(iBtn) = Nothing
                         oBtn.Text = CStr(oText)
                         oBtn.Enabled = True
                     Case "Selection"
@@ -1990,6 +2004,7 @@ Public Class GUI
                                 iBtn = 10
                             Case Else
                                 Log.Write("Unhandled button number: " & iBtn)
+                                Continue For
                         End Select
                         Dim sId As String = oNode.Attributes("Id").Value
                         Dim sText As String = oNode.Attributes("Text").Value

@@ -49,7 +49,7 @@ Public Class EcrPaymentTests
         Using oHost As New Host
             Dim sAnswer As String = oHost.Run("20900 1 <xLiteRq Cmd=""Stop"" />")
             Assert.Contains("<xLiteRs Cmd=""Stop""><EftData Timeout=""10"" /><Status Code=""0"" Text=""OK"" /></xLiteRs>", sAnswer)
-            Assert.Contains("<Status Code=""0"" Text=""Unsupported message"" />", oHost.Run("20900 1 <xLiteRq Cmd=""Status"" />"))
+            Assert.Contains("<Status Code=""4"" Text=""Unsupported message"" />", oHost.Run("20900 1 <xLiteRq Cmd=""Status"" />"))
         End Using
     End Sub
 
@@ -127,15 +127,21 @@ Public Class EcrPaymentTests
 
     <Fact>
     Public Sub LoyaltyRegistrationAfterPaymentLetsTheClerkChooseTheCard()
-        Using oHost As New Host(sEcr:="BonusQuestion=True")
+        Using oHost As New Host(sEcr:="BonusQuestion=True", sTerminal:="CardName=VISA&CO")
             Dim oAnswer = oHost.RunAsync(StartRequest("1", "900", "0"))
             AnswerTo("Choose how to use the card", "btnIPOS1")
             ' Two cards are read while the question is open.
             Assert.Contains("-> OK", oHost.Run(BonusCard("20900", "7", "CARDSEVEN")))
             Assert.Contains("-> OK", oHost.Run(BonusCard("20900", "8", "CARDEIGHT")))
             AnswerTo("Register the loyalty card?", "btnIPOS1")
+            ' The first registration is declined and the clerk tries again.
+            oHost.Run("set 20902 DeclineAbove 100")
             AnswerTo("Choose the loyalty card", "btnIPOS2")
+            Host.WaitFor(Function() Host.Text("lblDisplay") = "Loyalty registration failed. Try again?")
+            oHost.Run("set 20902 DeclineAbove 100000")
+            AnswerTo("Loyalty registration failed. Try again?", "btnIPOS1")
             Dim sAnswer As String = oAnswer.Result
+            Assert.DoesNotContain("&amp;amp;", sAnswer)
             Assert.Contains("REMOVED LOYALTYCARD: BAN7", oHost.Log)
             Assert.Contains("ACCEPTED LOYALTYCARD: CARDEIGHT", oHost.Log)
             Assert.Contains("Terminal transaction type 11 amount 900", oHost.Log)
@@ -149,9 +155,13 @@ Public Class EcrPaymentTests
             Dim oFirst = oHost.RunAsync(StartRequest("1", "900", "0"))
             AnswerTo("Choose how to use the card", "btnIPOS3")
             Host.WaitFor(Function() Host.Enabled("btnIPOS1"))
+            Dim sQuestion As String = Host.Text("lblDisplay")
             Dim sBusy As String = oHost.Run(StartRequest("2", "900", "0"))
             Assert.Contains("RetryStatus=""1""", sBusy)
             Assert.Contains("<Status Code=""2"" Text=""Terminal is busy"" />", sBusy)
+            ' The busy answer leaves the holder's tags and window alone.
+            Assert.DoesNotContain("CustomerReceipt", sBusy)
+            Assert.Equal(sQuestion, Host.Text("lblDisplay"))
             Assert.Contains("-> Status_FAILED", oHost.Run("20900 101"))
             Host.Click("btnIPOS1")
             Assert.Contains("<Status Code=""0"" Text=""OK"" />", oFirst.Result)
@@ -182,6 +192,8 @@ Public Class EcrPaymentTests
         Using oHost As New Host(sEcr:="CustomerReceipt=0", sTerminal:="CardName=" & sName)
             Dim sAnswer As String = oHost.Run(StartRequest("1", "100", "0"))
             Assert.Contains(sName.Substring(0, 32) & vbCrLf & sName.Substring(32, 32) & vbCrLf & sName.Substring(64), sAnswer)
+            oHost.Run("set 20902 CardName AT&T")
+            Assert.Matches("CustomerReceipt=""[^""]*AT&amp;T", oHost.Run(StartRequest("2", "100", "0")))
         End Using
     End Sub
 

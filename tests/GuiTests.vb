@@ -15,7 +15,7 @@ Public Class GuiTests
             Host.Click("btn5")
             Host.WaitFor(Function() oHost.Log.Contains("Server: 20903 -> 20900 command 5006 -> OK"))
             Assert.Contains("-> OK", oHost.Run("20903 3"))
-            Assert.Equal("", Host.Text("lblDisplayInfo"))
+            Assert.Equal("Waiting for POS", Host.Text("lblDisplayInfo"))
             Assert.Contains("-> OK", oHost.Run("20903 2"))
             Host.WaitFor(Function() Host.Window("ClientDialog") Is Nothing)
         End Using
@@ -45,7 +45,7 @@ Public Class GuiTests
 
     <Fact>
     Public Sub DisplayTextIsShownForItsTimeOrAtOnce()
-        Using oHost As New Host
+        Using oHost As New Host(sGui:="DisplayTimer=0.1")
             oHost.Run("20903 1")
             Assert.Contains("-> OK", oHost.Run("20903 1004 <DialogRq><Data CmdType=""D"" Timeout=""100"" DisplayText=""Hello"" /></DialogRq>"))
             Assert.Equal("Hello", Host.Text("lblDisplay"))
@@ -53,6 +53,9 @@ Public Class GuiTests
             Assert.Contains("-> OK", oHost.Run("20903 1004 " & Velvero.MTMSClientTools.DialogMessage.DialogText("Insert card", 0).Replace("EventId=""0""", "EventId=""100257""")))
             Assert.Equal("Insert card", Host.Text("lblDisplay"))
             Assert.False(Host.Enabled("btn8"))
+            Assert.Contains("-> OK", oHost.Run("20903 1004 <DialogRq><Data CmdType=""D"" DisplayText=""Bye"" /></DialogRq>"))
+            Assert.Contains("-> OK", oHost.Run("20903 1004 <DialogRq><Data CmdType=""A"" DisplayText=""Wait"" /></DialogRq>"))
+            Assert.Equal("Wait", Host.Text("lblDisplay"))
             Assert.Contains("-> Status_FAILED", oHost.Run("20903 1004 <DialogRq />"))
         End Using
     End Sub

@@ -876,9 +876,9 @@ Public Class ECRInterface
 						If GetReceivedTag(eTag2Str(eTag.Pan), bytes, True) Then .SetAttributeValue("EftData", "CardNumber", GeneralConvert.Bytes2String(bytes))
 
 						.SetAttributeValue("EftData", "CardValid", "")
-						Dim objCardValid As Object = GetReceivedTag_Hex(eTag2Str(eTag.CardValid))
+						Dim sCardValid As String = GetReceivedTag_Hex(eTag2Str(eTag.CardValid))
 						' Only the first four hex digits of the card validity are passed on.
-						If objCardValid <> "" Then .SetAttributeValue("EftData", "CardValid", Left(objCardValid, 4))
+						If sCardValid <> "" Then .SetAttributeValue("EftData", "CardValid", Left(sCardValid, 4))
 
 						.SetAttributeValue("EftData", "AID_Version", "-")
 
@@ -923,10 +923,10 @@ Public Class ECRInterface
 								.SetAttributeValue("EftData", "UsageMethod", "3")
 						End Select
 
-						Dim ii As Int32 = -1
+						Dim iSentTransactionType As Int32 = -1
 						' The terminal transaction type actually sent, or -1 if the tag is
 						' missing.
-						If oSentTags.ReadTAG(eTag2Str(eTag.TransactionType), bytes) Then ii = bytes(0)
+						If oSentTags.ReadTAG(eTag2Str(eTag.TransactionType), bytes) Then iSentTransactionType = bytes(0)
 
 						' "A" or "a" means PIN and "/" means no verification. Anything else,
 						' including an empty tag, is shown as a signature.
@@ -947,7 +947,7 @@ Public Class ECRInterface
 							' Types 16 (&H10, sale completion) and 18 (&H12, top-up
 							' authorisation) keep the response flags but never ask for a
 							' signature.
-							If ii = 16 Or ii = 18 Then
+							If iSentTransactionType = 16 Or iSentTransactionType = 18 Then
 								bSignature = False
 							Else : bSignature = True
 							End If
@@ -1006,9 +1006,9 @@ Public Class ECRInterface
 										' bytes. Padding to 4 bytes and reading the hex text
 										' as decimal restores it: 00 12 34 gives "00001234",
 										' which is 1234.
-										Dim iLast() As Byte = {0, 0, 0, 0}
-										Array.Copy(oSentTags.ReadTAG_Bytes(eTag2Str(eTag.ArchiveID)), 0, iLast, 1, 3)
-										iLastReceipt = CInt(GeneralConvert.Bytes2Hex(iLast))
+										Dim arrLastReceipt() As Byte = {0, 0, 0, 0}
+										Array.Copy(oSentTags.ReadTAG_Bytes(eTag2Str(eTag.ArchiveID)), 0, arrLastReceipt, 1, 3)
+										iLastReceipt = CInt(GeneralConvert.Bytes2Hex(arrLastReceipt))
 									Catch
 										Log.Error("Failed to store last receipt")
 									End Try
@@ -1351,7 +1351,7 @@ Public Class ECRInterface
 		Dim sPaymentApplicationName As String
 		Dim iTip As Integer
 
-		Dim _sUsedVerificationMethod As String
+		Dim sUsedVerificationMethod As String
 
 		Try
 
@@ -1413,8 +1413,8 @@ Public Class ECRInterface
 
 			If GetReceivedTag_Integer(eTag2Str(eTag.TransactionStatus)) = 0 Then
 				'Adding SignOrPin 
-				_sUsedVerificationMethod = GetReceivedTag_String(eTag2Str(eTag.IdMethod), False)
-				Select Case _sUsedVerificationMethod
+				sUsedVerificationMethod = GetReceivedTag_String(eTag2Str(eTag.IdMethod), False)
+				Select Case sUsedVerificationMethod
 					Case "A", "a"
 
 						sBuilder.Append(AddReceiptText(GetTextByEnum(eMessages.PinUsed), bCustomer) & vbNewLine)
@@ -1919,17 +1919,17 @@ Public Class ECRInterface
 					'getting the receipt id
 					Dim iReceipt As Int32 = oMessage.GetAttributeValue("PosData", "ReceiptId")
 					'making sure that the receipt is not open
-					Dim osta As MTMSStatus = ReceiptOpen(iReceipt)
+					Dim eReceiptStatus As MTMSStatus = ReceiptOpen(iReceipt)
 					' The terminal still has this receipt open, so it is closed by force and
 					' opened once more. A second failure ends the request.
-					If osta = MTMSStatus.AlreadyExists Then
+					If eReceiptStatus = MTMSStatus.AlreadyExists Then
 						ReceiptClose(True)
-						osta = ReceiptOpen(iReceipt)
+						eReceiptStatus = ReceiptOpen(iReceipt)
 					End If
 
 					' ReceiptOpen returns 0 when UseExtensions is off, so this check can only
 					' fail with extensions.
-					If osta <> 0 Then
+					If eReceiptStatus <> 0 Then
 						Return ReturnFromError(eMessages.SendReceiveFailed, oResp)
 					End If
 
@@ -2430,10 +2430,10 @@ Public Class ECRInterface
 			'
 			' Register the terminal application id to the GUI
 			'
-			Dim MsgTms As New MTMSCommand(6003)
+			Dim oCmd As New MTMSCommand(6003)
 
-			MsgTms.Data = GeneralConvert.String2Bytes(CStr(Setting.TerminalAppId))
-			RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, MsgTms, Resp)
+			oCmd.Data = GeneralConvert.String2Bytes(CStr(Setting.TerminalAppId))
+			RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, oCmd, Resp)
 
 			If Not Resp.Status = 0 Then
 				Log.Write("FirstUseInstallation: GUI:s terminal registration failed")
@@ -3583,9 +3583,9 @@ Public Class ECRInterface
 
 			If arrMessages Is Nothing Then Return Nothing 'Messages are not loaded
 
-			Dim tmp As Message
-			For Each tmp In arrMessages
-				If ID = tmp.ID Then Return tmp
+			Dim oMessage As Message
+			For Each oMessage In arrMessages
+				If ID = oMessage.ID Then Return oMessage
 			Next
 
 			Log.Write("Message ID " & ID & " not found.")

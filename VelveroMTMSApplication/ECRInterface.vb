@@ -586,7 +586,7 @@ Public Class ECRInterface
 			Dim oCmd As New MTMSCommand(7, GeneralConvert.Int2Bytes(Setting.ApplicationID))
 			RaiseEvent CommandRedirect(2, iDefaultApplicationID, 0, oCmd, Resp)
 
-			If Resp.Status = 0 Then Return True
+			If Resp.Status = MTMSStatus.OK Then Return True
 
 			Log.Write("Failed to get params from TMS")
 			oStats.GetParamsFailed += 1
@@ -1710,7 +1710,7 @@ Public Class ECRInterface
 						Dim oResp As IMTMSResponse
 						RaiseEvent CommandRedirect(0, ApplicationID, 0, New MTMSCommand(20002), oResp)
 
-						If Not oResp.Status = 0 Then
+						If Not oResp.Status = MTMSStatus.OK Then
 							Log.Write("Installation aborted or failed. MTMS Server not restarted")
 							Return MTMSResponse.Status_NotAvailable
 						End If
@@ -1880,7 +1880,7 @@ Public Class ECRInterface
 
 					' Without a GUI no dialogs can run, so the request stops before any
 					' terminal command.
-					If Not Resp.Status = 0 Then
+					If Not Resp.Status = MTMSStatus.OK Then
 						'Problems when opening a window
 						Log.Write("Failed to show GUI. Terminal response status:" & Resp.Status.ToString)
 						Return ReturnFromError(eMessages.FailedToShowGui, oResp)
@@ -1927,9 +1927,9 @@ Public Class ECRInterface
 						eReceiptStatus = ReceiptOpen(iReceipt)
 					End If
 
-					' ReceiptOpen returns 0 when UseExtensions is off, so this check can only
+					' ReceiptOpen returns OK when UseExtensions is off, so this check can only
 					' fail with extensions.
-					If eReceiptStatus <> 0 Then
+					If eReceiptStatus <> MTMSStatus.OK Then
 						Return ReturnFromError(eMessages.SendReceiveFailed, oResp)
 					End If
 
@@ -2338,7 +2338,7 @@ Public Class ECRInterface
 
 					'Initialising the chosen apps 
 					RaiseEvent CommandRedirect(sInstallAppId, ApplicationID, 0, New MTMSCommand(6000), Resp)
-					If Not Resp.Status = 0 Then
+					If Not Resp.Status = MTMSStatus.OK Then
 						If Setting.GuiAppId = 0 Then
 							Log.Write("FirstUseInstallation: No user interface registrered")
 							Return False
@@ -2346,7 +2346,7 @@ Public Class ECRInterface
 							If FirstQuery Then
 								'Show the user interface
 								RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(1), Resp)
-								If Not Resp.Status = 0 Then
+								If Not Resp.Status = MTMSStatus.OK Then
 									Log.Write("Failed to show user interface")
 									Return False
 								End If
@@ -2360,7 +2360,7 @@ Public Class ECRInterface
 
 							RaiseEvent CommandRedirect(Setting.TerminalAppId, ApplicationID, 0, New MTMSCommand(6001), Resp)
 
-							If Not Resp.Status = 0 Then
+							If Not Resp.Status = MTMSStatus.OK Then
 								Log.Write("FirstUseInstallation: Installation for application " & InstalledApps(iSelected) & "failed")
 								Return False
 							End If
@@ -2382,7 +2382,7 @@ Public Class ECRInterface
 					If FirstQuery Then
 						'Show the user interface
 						RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(1), Resp)
-						If Not Resp.Status = 0 Then
+						If Not Resp.Status = MTMSStatus.OK Then
 							Log.Write("Failed to show user interface")
 							Return False
 						End If
@@ -2419,7 +2419,7 @@ Public Class ECRInterface
 					'Initialising the chosen apps 
 					RaiseEvent CommandRedirect(InstalledApps(iSelected), ApplicationID, 0, New MTMSCommand(6001), Resp)
 
-					If Not Resp.Status = 0 Then
+					If Not Resp.Status = MTMSStatus.OK Then
 						Log.Write("FirstUseInstallation: Installation for application " & InstalledApps(iSelected) & "failed")
 						Return False
 					End If
@@ -2435,7 +2435,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(CStr(Setting.TerminalAppId))
 			RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("FirstUseInstallation: GUI:s terminal registration failed")
 				Return False
 			End If
@@ -2633,7 +2633,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(sData)
 			RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("SetDisplayText: User request failed")
 			End If
 		Catch
@@ -2653,7 +2653,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(sData)
 			RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("SetDisplayTextAndWait: User request failed")
 			End If
 		Catch
@@ -2672,7 +2672,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(sData)
 			RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("SetDisplayTextAndWaitTimeout: User request failed")
 			End If
 		Catch
@@ -2697,7 +2697,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(sData)
 			RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("GetConfirm: User request failed")
 				Return False
 			End If
@@ -2735,7 +2735,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(sData)
 			RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("GetConfirm: User request failed")
 				Return False
 			End If
@@ -2774,7 +2774,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(sData)
 			RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("GetConfirmInt: User request failed")
 				Return 3
 			End If
@@ -2813,7 +2813,7 @@ Public Class ECRInterface
 			oCmd.Data = GeneralConvert.String2Bytes(sData)
 			RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCmd, Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("GetConfirmMultiple: User request failed")
 				Return -1
 			End If
@@ -2851,7 +2851,7 @@ Public Class ECRInterface
 
 			RaiseEvent CommandRedirect(2, ApplicationID, 0, New MTMSCommand(5, oCmd.ArrayGet), Resp)
 
-			If Not Resp.Status = 0 Then
+			If Not Resp.Status = MTMSStatus.OK Then
 				Log.Write("MTMS update registration failed")
 				Return False
 			Else
@@ -2960,7 +2960,7 @@ Public Class ECRInterface
 		End Try
 	End Function
 	''' <summary>
-	''' Only with UseExtensions; otherwise returns 0 without contacting the terminal. An open
+	''' Only with UseExtensions; otherwise returns OK without contacting the terminal. An open
 	''' receipt is closed first. The data is tag 9F9931 (ReceiptReference), length 4, then the
 	''' receipt id.
 	''' </summary>
@@ -2999,7 +2999,7 @@ Public Class ECRInterface
 
 		End If
 
-		Return 0
+		Return MTMSStatus.OK
 	End Function
 
 	''' <summary>
@@ -3400,7 +3400,7 @@ Public Class ECRInterface
 				Log.Debug("SendCommand status: " & Resp.Status.ToString)
 			End If
 
-			If Resp.Status = 0 Then
+			If Resp.Status = MTMSStatus.OK Then
 				oStats.SendReceiveCommand += 1
 				oResponse = OpenResponse(Resp.Data)
 

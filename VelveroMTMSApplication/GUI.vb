@@ -595,7 +595,7 @@ Public Class GUI
                     Dim oResponse As IMTMSResponse
                     RaiseEvent CommandRedirect(Setting.ECRInterFaceAppID, iDefaultApplicationID, 0, oCommand, oResponse)
                     ' A nonzero status is only logged. This command always answers OK.
-                    If oResponse.Status <> 0 Then
+                    If oResponse.Status <> MTMSStatus.Status_OK Then
                         Log.Write("Bonus request response status: " & oResponse.StatusName)
                     End If
                     Return MTMSResponse.Status_OK
@@ -843,7 +843,7 @@ Public Class GUI
 
             RaiseEvent CommandRedirect(oCmd.AppType, iDefaultApplicationID, 0, New MTMSCommand(oCmd.Command, oCmd.Data), oResponse)
             ' A nonzero status returns False, so OnBtn_Click shows the Exec's FailedID message.
-            If oResponse.Status <> 0 Then
+            If oResponse.Status <> MTMSStatus.Status_OK Then
                 Log.Write("Dialog response status: " & oResponse.StatusName)
                 Return False
             End If
@@ -858,7 +858,7 @@ Public Class GUI
         Dim oResponse As IMTMSResponse
 
         RaiseEvent CommandRedirect(oCmd.AppType, iDefaultApplicationID, 0, New MTMSCommand(oCmd.Command, oCmd.Data), oResponse)
-        If oResponse.Status <> 0 Then
+        If oResponse.Status <> MTMSStatus.Status_OK Then
             Log.Write("AsycExecute_ManCmd failed")
         End If
 
@@ -904,7 +904,7 @@ Public Class GUI
                 oCmd.Data = GeneralConvert.String2Bytes(Setting.Language)
                 Dim oResponse As IMTMSResponse
                 RaiseEvent CommandRedirect(oCmd.AppType, iDefaultApplicationID, 0, New MTMSCommand(oCmd.Command, oCmd.Data), oResponse)
-                If oResponse.Status <> 0 Then
+                If oResponse.Status <> MTMSStatus.Status_OK Then
                     Log.Write("Dialog response status: " & oResponse.StatusName)
                     ' Stops at the first application that refuses. The applications after it are
                     ' not told about the new language.

@@ -2326,13 +2326,12 @@ Public Class ECRInterface
 		Dim Resp As IMTMSResponse
 		Dim sInstallAppId As String
 		Dim RespClose As IMTMSResponse
-		Dim FirstAdviceGiven As Boolean = True
 		Dim FirstQuery As Boolean = True
 
 		Try
-			If System.IO.File.Exists(Setting.ApplicationFolder & ("Install.dat")) Then
+			If System.IO.File.Exists(Setting.ApplicationFolder & "Install.dat") Then
 				'installation file has already been given
-				If MTMSTools.FileMisc.FileRead(Setting.ApplicationFolder & ("Install.dat"), sInstallAppId) Then
+				If MTMSTools.FileMisc.FileRead(Setting.ApplicationFolder & "Install.dat", sInstallAppId) Then
 					' The file is opened
 					Setting.TerminalAppId = CInt(sInstallAppId)
 
@@ -2414,7 +2413,7 @@ Public Class ECRInterface
 						Setting.TerminalAppId = InstalledApps(iSelected)
 					End If
 
-					MTMSTools.FileMisc.FileWrite(Setting.ApplicationFolder & ("Install.dat"), CStr(Setting.TerminalAppId))
+					MTMSTools.FileMisc.FileWrite(Setting.ApplicationFolder & "Install.dat", CStr(Setting.TerminalAppId))
 
 					'Initialising the chosen apps 
 					RaiseEvent CommandRedirect(InstalledApps(iSelected), ApplicationID, 0, New MTMSCommand(6001), Resp)
@@ -2570,7 +2569,7 @@ Public Class ECRInterface
 
 		Catch
 			Log.AppError("Command_AllowParameterUpdate")
-			Return MTMSResponse.Status_Failed
+			Return MTMSResponse.Status_FAILED
 		End Try
 	End Function
 	Private Function Command_AllowProgramUpdate() As IMTMSResponse

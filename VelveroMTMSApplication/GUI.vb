@@ -577,7 +577,7 @@ Public Class GUI
                             Return MTMSResponse.Status_OK
 
                         Case 6004
-                            SetFormState(GUI.FormState.MAXIMIZED)
+                            SetFormState(FormState.MAXIMIZED)
 
                             Return MTMSResponse.Status_OK
 
@@ -1012,7 +1012,7 @@ Public Class GUI
 
                     Case "btn"
 
-                        oBtn = New btn
+                        oBtn = New Btn
                         ' Existing slots are overwritten by ID but never cleared. A button left
                         ' out of a newly loaded file keeps its earlier configuration.
                         arrBtn(CInt(oNode.Attributes("ID").Value) - 1) = oBtn
@@ -1112,7 +1112,7 @@ Public Class GUI
 
         Try
 
-            Dim iNumber As Integer = CInt(GetButton(sender))
+            Dim iNumber As Integer = GetButton(sender)
 
             If Setting.DebugMode Then Log.Write("OnBtn_Click: " & iNumber)
 
@@ -1219,7 +1219,7 @@ Public Class GUI
         Log.Debug("OnBtnFunc_Click: " & eBtn.ToString)
 
         ' Func slots were filled at STARTUP with the eMessages value each key stands for.
-        Select Case CType(arrButtons(CInt(eBtn)), eMessages)
+        Select Case CType(arrButtons(eBtn), eMessages)
             Case eMessages.btnDel
 
                 If oDialog.txtInput.Text.Length > 0 Then
@@ -1639,13 +1639,13 @@ Public Class GUI
                     AddHandler oDialog.BtnFunc4.Click, AddressOf OnBtnFunc_Click
 
                     oDialog.BtnFunc1.Text = GetTextByEnum(eMessages.btnDel)
-                    arrButtons(CInt(eGuiButtons.Func1)) = eMessages.btnDel
+                    arrButtons(eGuiButtons.Func1) = eMessages.btnDel
                     oDialog.BtnFunc2.Text = GetTextByEnum(eMessages.btnClear)
-                    arrButtons(CInt(eGuiButtons.Func2)) = eMessages.btnClear
+                    arrButtons(eGuiButtons.Func2) = eMessages.btnClear
                     oDialog.BtnFunc3.Text = GetTextByEnum(eMessages.btnInputFW)
-                    arrButtons(CInt(eGuiButtons.Func3)) = eMessages.btnInputFW
+                    arrButtons(eGuiButtons.Func3) = eMessages.btnInputFW
                     oDialog.BtnFunc4.Text = GetTextByEnum(eMessages.btnInputBW)
-                    arrButtons(CInt(eGuiButtons.Func4)) = eMessages.btnInputBW
+                    arrButtons(eGuiButtons.Func4) = eMessages.btnInputBW
 
                     oDialog.lblDisplay.Text = ""
                     SetMessage("", eSetMessage.Normal, False)
@@ -1934,32 +1934,32 @@ Public Class GUI
                 Return Nothing
             End If
 
-            Dim oText As Object
+            Dim sDisplayText As String
             Dim iMsgIDIndex As Integer
 
             ' DisplayText may be plain text, "msgid:<n>", or "msgid:<n>name:<text>". For
-            ' "msgid:24name:Foo", oText becomes "24name:Foo" and "name:" is found at position 3.
-            ' The label then shows message 24, a space, and the last 10 - (3 + 4) = 3 characters,
-            ' "Foo".
+            ' "msgid:24name:Foo", sDisplayText becomes "24name:Foo" and "name:" is found at
+            ' position 3. The label then shows message 24, a space, and the last 10 - (3 + 4) = 3
+            ' characters, "Foo".
             If LCase(Left(oNode.Attributes("DisplayText").Value, 6)) = "msgid:" Then
-                oText = Right(oNode.Attributes("DisplayText").Value, Len(oNode.Attributes("DisplayText").Value) - 6)
-                iMsgIDIndex = InStr(CType(oText, String), "name:")
+                sDisplayText = Right(oNode.Attributes("DisplayText").Value, Len(oNode.Attributes("DisplayText").Value) - 6)
+                iMsgIDIndex = InStr(sDisplayText, "name:")
                 If iMsgIDIndex = 0 Then
                     ' A non-numeric id after "msgid:" leaves the display label unchanged and keeps
                     ' the raw text for the Input button caption.
-                    If IsNumeric(oText) Then
-                        oDialog.lblDisplay.Text = GetTextByEnum(CInt(oText))
-                        oText = GetTextByEnum(CInt(oText))
+                    If IsNumeric(sDisplayText) Then
+                        oDialog.lblDisplay.Text = GetTextByEnum(CInt(sDisplayText))
+                        sDisplayText = GetTextByEnum(CInt(sDisplayText))
                     End If
                 Else
-                    If IsNumeric(Left(CType(oText, String), iMsgIDIndex - 1)) Then
-                        oDialog.lblDisplay.Text = GetTextByEnum(CInt(Left(CType(oText, String), iMsgIDIndex - 1))) & " " & Right(CType(oText, String), Len(oText) - (iMsgIDIndex + 4))
-                        oText = GetTextByEnum(CInt(Left(CType(oText, String), iMsgIDIndex - 1))) & " " & Right(CType(oText, String), Len(oText) - (iMsgIDIndex + 4))
+                    If IsNumeric(Left(sDisplayText, iMsgIDIndex - 1)) Then
+                        oDialog.lblDisplay.Text = GetTextByEnum(CInt(Left(sDisplayText, iMsgIDIndex - 1))) & " " & Right(sDisplayText, Len(sDisplayText) - (iMsgIDIndex + 4))
+                        sDisplayText = GetTextByEnum(CInt(Left(sDisplayText, iMsgIDIndex - 1))) & " " & Right(sDisplayText, Len(sDisplayText) - (iMsgIDIndex + 4))
                     End If
                 End If
             Else
                 oDialog.lblDisplay.Text = oNode.Attributes("DisplayText").Value
-                oText = oNode.Attributes("DisplayText").Value
+                sDisplayText = oNode.Attributes("DisplayText").Value
             End If
 
             Dim iTimeOut As Integer
@@ -1983,7 +1983,7 @@ Public Class GUI
                         oBtn = oDialog.btnIPOS1
                         iBtn = 1
                         arrButtons(iBtn) = Nothing
-                        oBtn.Text = CStr(oText)
+                        oBtn.Text = sDisplayText
                         oBtn.Enabled = True
                     Case "Selection"
                         iNRSelections = iNRSelections + 1

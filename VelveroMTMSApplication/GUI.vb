@@ -1981,7 +1981,7 @@ Public Class GUI
                     Case "Input"
                         SetTxtInput(CInt(oNode.Attributes("Length").Value))
                         oBtn = oDialog.btnIPOS1
-                        iBtn = 1
+                        iBtn = eGuiButtons.IPOS1
                         arrButtons(iBtn) = Nothing
                         oBtn.Text = sDisplayText
                         oBtn.Enabled = True
@@ -1990,18 +1990,18 @@ Public Class GUI
                         Select Case iNRSelections
                             Case 1
                                 oBtn = oDialog.btnIPOS1
-                                iBtn = 1
+                                iBtn = eGuiButtons.IPOS1
                             Case 2
                                 oBtn = oDialog.btnIPOS2
-                                iBtn = 2
+                                iBtn = eGuiButtons.IPOS2
                             Case 3
                                 oBtn = oDialog.btnIPOS3
-                                iBtn = 3
+                                iBtn = eGuiButtons.IPOS3
                             Case 4
                                 oBtn = oDialog.btnIPOS4
                                 ' The fourth choice uses slot 10, not 4, because eGuiButtons.IPOS4
                                 ' = 10 and OnIPOSDialog_Click looks the Id up by that value.
-                                iBtn = 10
+                                iBtn = eGuiButtons.IPOS4
                             Case Else
                                 Log.Write("Unhandled button number: " & iBtn)
                                 Continue For
